@@ -289,13 +289,12 @@ Public Class WADRDHostFactory
                     lCollectPropertiesOfOldCookies.Add(lNewIndex, lOldIndex)
 
                     Dim lOldNode As System.Xml.XmlElement
-                    ' Old index N is read as the Nth binding collected from the XML. Indices
-                    ' are therefore expected to run 1, 2, 3 in document order.
-                    lOldNode = CType(mOldNodeList.Item(lOldIndex - 1), System.Xml.XmlElement)
+                    ' The old binding is looked up by its index, whatever its place in the XML.
+                    lOldNode = CType(mOldIndexToNodeMap.Item(lOldIndex), System.Xml.XmlElement)
                     ' Align with RD ! ? 
                     AlterIndexAndAlign(mItemTagNode, lOldNode, lNewIndex + 1, CType(mDataSourcesMapping.GetValue(lNewIndex), hosted.IMultiDataProviderHostedForm.DataSource))
                     lKeptCookieList.Add((lNewIndex + 1).ToString)
-                    lKeptIndexList.Add(CType(mOldNodeList.Item(lOldIndex - 1), System.Xml.XmlElement))
+                    lKeptIndexList.Add(CType(mOldIndexToNodeMap.Item(lOldIndex), System.Xml.XmlElement))
                 Else
                     ' A cookie with no old binding gets no node, and its source is not
                     ' written.
