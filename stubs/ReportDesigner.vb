@@ -25,11 +25,14 @@ Namespace ReportDesigner
                 Dim lFields As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
                 lFields.Controls.AddRange({New Label With {.Text = "Name", .AutoSize = True}, lName, New Label With {.Text = "Text", .AutoSize = True}, lText,
                                            New Label With {.Text = "Height", .AutoSize = True}, lHeight, New Label With {.Text = "Width", .AutoSize = True}, lWidth})
-                Dim lGrid As New DataGridView With {.Name = "DataSources", .Dock = DockStyle.Fill, .DataSource = lRows}
+                ' Rows are added with the Add button: the grid's own new row adds stray rows under Mono.
+                Dim lGrid As New DataGridView With {.Name = "DataSources", .Dock = DockStyle.Fill, .DataSource = lRows, .AllowUserToAddRows = False}
+                Dim lAdd As New Button With {.Name = "Add", .Text = "Add"}
+                AddHandler lAdd.Click, Sub() lRows.Add(New IMultiDataProviderHostedForm.DataSource)
                 Dim lOK As New Button With {.Name = "OK", .Text = "OK", .DialogResult = DialogResult.OK}
                 Dim lCancel As New Button With {.Name = "Cancel", .Text = "Cancel", .DialogResult = DialogResult.Cancel}
                 Dim lButtons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True, .FlowDirection = FlowDirection.RightToLeft}
-                lButtons.Controls.AddRange({lCancel, lOK})
+                lButtons.Controls.AddRange({lCancel, lOK, lAdd})
                 lForm.Controls.AddRange({lGrid, lFields, lButtons})
                 lForm.AcceptButton = lOK
                 lForm.CancelButton = lCancel

@@ -94,7 +94,9 @@ Public Class WADRDHostFactoryTests
                                                       lRows.RemoveAt(1)
                                                       lRows.Insert(0, lRows(1))
                                                       lRows.RemoveAt(2)
-                                                      lRows.Add(New DataSource With {.TechName = "V_NEW", .DPType = DataSource.EnumDPType.eQueryView})
+                                                      Find(iForm, "Add").PerformClick()
+                                                      lRows(2).TechName = "V_NEW"
+                                                      lRows(2).DPType = DataSource.EnumDPType.eQueryView
                                                       lReturned = lRows.ToArray()
                                                       ClickOK(iForm)
                                                   End Sub))
