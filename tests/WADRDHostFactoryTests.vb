@@ -31,7 +31,11 @@ Public Class WADRDHostFactoryTests
                                     Dim lForm As Form = Application.OpenForms("RDbReportDesigner")
                                     If lForm IsNot Nothing Then
                                         lTimer.Stop()
-                                        iUser(lForm)
+                                        Try
+                                            iUser(lForm)
+                                        Catch
+                                            lForm.Close() ' the test then fails instead of waiting on the dialog
+                                        End Try
                                     End If
                                 End Sub
         lTimer.Start()
