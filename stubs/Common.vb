@@ -5,7 +5,7 @@ Namespace com.sap.bi.et.common
     Public Class Log
         Public Class Trace
             Public Shared Sub Exception(ByVal iException As System.Exception, ByVal iText As String)
-                Write("Trace.Exception", iText, iException.ToString)
+                Write("Trace.Exception", iText, iException.GetBaseException().Message)
             End Sub
 
             Public Shared Sub Fail(ByVal iText As String, ByVal iDetail As String)
@@ -24,7 +24,7 @@ Namespace com.sap.bi.et.common
         End Class
 
         Private Shared Sub Write(ByVal iKind As String, ByVal iText As String, ByVal iDetail As String)
-            Console.Error.WriteLine("[" & BExMsg.BExAssertMessagePopup.ToolName & "] " & iKind & ": " & iText & " " & iDetail)
+            Console.Error.WriteLine("[" & BExMsg.BExAssertMessagePopup.ToolName & "] " & iKind & ": " & (iText & " " & iDetail).Replace(vbLf, " "))
         End Sub
     End Class
 
