@@ -113,10 +113,11 @@ Public Class WADRDHostFactory
             lDialogResult = lReportDesigner.RunFromWAD()
         Catch ex As Exception
             Log.Trace.Exception(ex, "External exception in Report Designer (execution)")
+            BExMsg.BExAssertMessagePopup.ChangeToolName("BEx Web Application Designer")
             Return hosted.IWADHostedForm.EnumMaintainItemRc.eMaintainItemRc_Cancel
         End Try
 
-        ' Only reached when the designer returns without an exception.
+        ' The tool name is set back here, or in the Catch above when the designer throws.
         BExMsg.BExAssertMessagePopup.ChangeToolName("BEx Web Application Designer")
 
 
