@@ -26,7 +26,7 @@ Public Class WADRDHostFactory
     Private mDataSourcesMapping As System.Array
 
     Private mOldCookieToNodeMap As System.Collections.Hashtable ' map Cookie String to node
-    Private mOldCookieHash As System.Collections.Hashtable 'usedindex
+    Private mOldCookieToIndexMap As System.Collections.Hashtable ' map Cookie String to index
     Private mOldIndexToNodeMap As System.Collections.Hashtable ' map index to node
     Private mOldNodeList As System.Collections.ArrayList
 
@@ -171,9 +171,9 @@ Public Class WADRDHostFactory
     ''' <summary>
     ''' Pads with Nothing so that position iSize - 1 can be assigned. Never shrinks the list.
     ''' </summary>
-    Private Sub AssureArraySize(ByVal lArray As System.Collections.ArrayList, ByVal iSize As Integer)
-        While lArray.Count < iSize
-            lArray.Add(Nothing)
+    Private Sub AssureArraySize(ByVal iArray As System.Collections.ArrayList, ByVal iSize As Integer)
+        While iArray.Count < iSize
+            iArray.Add(Nothing)
         End While
     End Sub
 
@@ -187,7 +187,7 @@ Public Class WADRDHostFactory
         Dim lDataSources As New System.Collections.ArrayList
         Dim lReportDataBindingListNode As System.Xml.XmlElement
         mOldNodeList = New System.Collections.ArrayList
-        mOldCookieHash = New System.Collections.Hashtable
+        mOldCookieToIndexMap = New System.Collections.Hashtable
         mOldIndexToNodeMap = New System.Collections.Hashtable
         mOldCookieToNodeMap = New System.Collections.Hashtable
         lReportDataBindingListNode = WADsBIXDoc.Simple.getParameterNode(mItemTagNode, cREPORT_DATA_BINDING_LIST)
@@ -238,7 +238,7 @@ Public Class WADRDHostFactory
                 lDataSources(lIndex - 1) = ObtainDataSource(lDPName, iItemTagNode, lIndex.ToString)
                 ' Only bindings with a data provider get a cookie, so only they can be matched
                 ' when the XML is aligned.
-                mOldCookieHash.Add(lIndex.ToString, lIndex)
+                mOldCookieToIndexMap.Add(lIndex.ToString, lIndex)
             End If
 
             IndexCnt = IndexCnt + 1
@@ -250,7 +250,7 @@ Public Class WADRDHostFactory
     End Function
 
     ' Re-Order Items after Change , evtl. Cookie!=index+1
-    Private Sub AlignXMLFromDataSourcesMapping(ByVal mItemTagNode As System.Xml.XmlElement, ByVal iServicesProvider As hosted.IWADHostServicesProvider)
+    Private Sub AlignXMLFromDataSourcesMapping(ByVal iItemTagNode As System.Xml.XmlElement, ByVal iServicesProvider As hosted.IWADHostServicesProvider)
         Dim IndexCnt As Integer
 
         ' With no mapping, the bindings in the XML are left untouched.
@@ -277,15 +277,15 @@ Public Class WADRDHostFactory
             Next
             Dim lCookieKey As String
             Dim lKeptCookieList As New System.Collections.ArrayList
-            Dim lKeptIndexList As New System.Collections.ArrayList
+            Dim lKeptNodeList As New System.Collections.ArrayList
             Dim lNewIndex As Integer, lOldIndex As Integer
             Dim lCollectPropertiesOfOldCookies As System.Collections.Hashtable
             lCollectPropertiesOfOldCookies = New System.Collections.Hashtable
             ' First Align Request from RD with present Bindings
             For Each lCookieKey In lNewCookieToIndexMap.Keys
-                If mOldCookieHash.ContainsKey(lCookieKey) Then
+                If mOldCookieToIndexMap.ContainsKey(lCookieKey) Then
                     lNewIndex = CInt(lNewCookieToIndexMap.Item(lCookieKey))
-                    lOldIndex = CInt(mOldCookieHash.Item(lCookieKey))
+                    lOldIndex = CInt(mOldCookieToIndexMap.Item(lCookieKey))
                     ' We leave a note , that We are doing Something to Data Provider
                     lCollectPropertiesOfOldCookies.Add(lNewIndex, lOldIndex)
 
@@ -293,9 +293,9 @@ Public Class WADRDHostFactory
                     ' The old binding is looked up by its index, whatever its place in the XML.
                     lOldNode = CType(mOldIndexToNodeMap.Item(lOldIndex), System.Xml.XmlElement)
                     ' Align with RD ! ? 
-                    AlterIndexAndAlign(mItemTagNode, lOldNode, lNewIndex + 1, CType(mDataSourcesMapping.GetValue(lNewIndex), hosted.IMultiDataProviderHostedForm.DataSource))
+                    AlterIndexAndAlign(iItemTagNode, lOldNode, lNewIndex + 1, CType(mDataSourcesMapping.GetValue(lNewIndex), hosted.IMultiDataProviderHostedForm.DataSource))
                     lKeptCookieList.Add((lNewIndex + 1).ToString)
-                    lKeptIndexList.Add(CType(mOldIndexToNodeMap.Item(lOldIndex), System.Xml.XmlElement))
+                    lKeptNodeList.Add(CType(mOldIndexToNodeMap.Item(lOldIndex), System.Xml.XmlElement))
                 Else
                     ' A cookie with no old binding gets no node, and its source is not
                     ' written.
@@ -318,16 +318,16 @@ Public Class WADRDHostFactory
                         ' "!NEW".
                         lCurrDS.DP_Name = "!NEW"
                         Dim lNEWNode As System.Xml.XmlElement
-                        lNEWNode = AlterIndexAndAlign(mItemTagNode, IndexCnt + 1, CType(mDataSourcesMapping.GetValue(IndexCnt), hosted.IMultiDataProviderHostedForm.DataSource))
+                        lNEWNode = AlterIndexAndAlign(iItemTagNode, IndexCnt + 1, CType(mDataSourcesMapping.GetValue(IndexCnt), hosted.IMultiDataProviderHostedForm.DataSource))
                         lKeptCookieList.Add((IndexCnt + 1).ToString)
-                        lKeptIndexList.Add(CType(lNEWNode, System.Xml.XmlElement))
+                        lKeptNodeList.Add(CType(lNEWNode, System.Xml.XmlElement))
                     End If
                 End If
             Next IndexCnt
 
             ' New Code adjust Reference Orders
             Dim lReportDataBindingListNode As System.Xml.XmlElement
-            lReportDataBindingListNode = WADsBIXDoc.Simple.getParameterNode(mItemTagNode, cREPORT_DATA_BINDING_LIST)
+            lReportDataBindingListNode = WADsBIXDoc.Simple.getParameterNode(iItemTagNode, cREPORT_DATA_BINDING_LIST)
             If Not lReportDataBindingListNode Is Nothing Then
                 Dim lPotentialRemovals As System.Collections.ArrayList = New System.Collections.ArrayList
                 Dim lNode As System.Xml.XmlElement
@@ -344,7 +344,7 @@ Public Class WADRDHostFactory
                                 If lNode.GetAttribute("index") = "%NV%" OrElse lNode.GetAttribute("index") = String.Empty Then
                                     lPotentialRemovals.Add(lNode)
                                 Else
-                                    If Not lKeptIndexList.Contains(lNode) Then
+                                    If Not lKeptNodeList.Contains(lNode) Then
                                         lPotentialRemovals.Add(lNode)
                                     End If
                                 End If
@@ -357,7 +357,7 @@ Public Class WADRDHostFactory
                     lNode.ParentNode.RemoveChild(lNode)
                 Next lNode
                 ' Check Duplicate Index
-                lReportDataBindingListNode = WADsBIXDoc.Simple.getParameterNode(mItemTagNode, cREPORT_DATA_BINDING_LIST)
+                lReportDataBindingListNode = WADsBIXDoc.Simple.getParameterNode(iItemTagNode, cREPORT_DATA_BINDING_LIST)
                 If Not lReportDataBindingListNode Is Nothing Then
                     AlignCollectionMembersByIndex(lReportDataBindingListNode)
                 End If
