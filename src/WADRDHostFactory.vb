@@ -183,7 +183,6 @@ Public Class WADRDHostFactory
     ''' </summary>
     Private Function ConstructDataSourcesMappingFromXML(ByVal iItemTagNode As System.Xml.XmlElement, ByVal iLibItemTagNode As System.Xml.XmlElement) As System.Array
         Dim IndexCnt As Integer = 0
-        Dim lParamItemNode As System.Xml.XmlElement = iItemTagNode
         Dim lDataSources As New System.Collections.ArrayList
         Dim lReportDataBindingListNode As System.Xml.XmlElement
         mOldNodeList = New System.Collections.ArrayList
@@ -198,7 +197,7 @@ Public Class WADRDHostFactory
         ' End Pre
         Dim lDPName As String
         Dim lNodes As System.Xml.XmlNodeList
-        lNodes = lParamItemNode.SelectNodes(".//bi:param[@name='" & cREPORT_DATA_BINDING_LIST & "']/bi:param[@name='" & cREPORT_DATA_BINDING & "']", wadconst.BINamespaceManager.xmlnsmgr)
+        lNodes = iItemTagNode.SelectNodes(".//bi:param[@name='" & cREPORT_DATA_BINDING_LIST & "']/bi:param[@name='" & cREPORT_DATA_BINDING & "']", wadconst.BINamespaceManager.xmlnsmgr)
 
         ' 1 Findout The Real Datasources of Items , based on Previous schema (before last Webi Light)
         ' 1.1 and Collect Cookies
@@ -295,7 +294,7 @@ Public Class WADRDHostFactory
                     ' Align with RD ! ? 
                     AlterIndexAndAlign(iItemTagNode, lOldNode, lNewIndex + 1, CType(mDataSourcesMapping.GetValue(lNewIndex), hosted.IMultiDataProviderHostedForm.DataSource))
                     lKeptCookieList.Add((lNewIndex + 1).ToString)
-                    lKeptNodeList.Add(CType(mOldIndexToNodeMap.Item(lOldIndex), System.Xml.XmlElement))
+                    lKeptNodeList.Add(lOldNode)
                 Else
                     ' A cookie with no old binding gets no node, and its source is not
                     ' written.
@@ -318,9 +317,9 @@ Public Class WADRDHostFactory
                         ' "!NEW".
                         lCurrDS.DP_Name = "!NEW"
                         Dim lNEWNode As System.Xml.XmlElement
-                        lNEWNode = AlterIndexAndAlign(iItemTagNode, IndexCnt + 1, CType(mDataSourcesMapping.GetValue(IndexCnt), hosted.IMultiDataProviderHostedForm.DataSource))
+                        lNEWNode = AlterIndexAndAlign(iItemTagNode, IndexCnt + 1, lCurrDS)
                         lKeptCookieList.Add((IndexCnt + 1).ToString)
-                        lKeptNodeList.Add(CType(lNEWNode, System.Xml.XmlElement))
+                        lKeptNodeList.Add(lNEWNode)
                     End If
                 End If
             Next IndexCnt
@@ -387,20 +386,18 @@ Public Class WADRDHostFactory
     ''' Reuses an existing binding node. Its index is rewritten only when it differs.
     ''' </summary>
     Private Function AlterIndexAndAlign(ByVal iTagNode As System.Xml.XmlElement, ByVal iOldNode As System.Xml.XmlElement, ByVal iIndex As Integer, ByVal iDatasource As hosted.IMultiDataProviderHostedForm.DataSource) As System.Xml.XmlElement
-        Dim lMyNode As System.Xml.XmlElement
-        lMyNode = iOldNode
-        AlignNodeData(lMyNode, iDatasource)
+        AlignNodeData(iOldNode, iDatasource)
         ' assuere unique index
         If iOldNode.GetAttribute("index") <> iIndex.ToString() Then
-            lMyNode.SetAttribute("index", iIndex.ToString())
+            iOldNode.SetAttribute("index", iIndex.ToString())
         End If
         Dim lNode As System.Xml.XmlElement
         For Each lNode In iTagNode.SelectNodes("bi:param[@name='" & cREPORT_DATA_BINDING_LIST & "']/bi:param[@name='" & cREPORT_DATA_BINDING & "' and @index='" & iIndex.ToString() & "']", wadconst.BINamespaceManager.xmlnsmgr)
-            If Not lNode Is lMyNode Then
+            If Not lNode Is iOldNode Then
                 lNode.SetAttribute("index", GetNextFreeIndex(iTagNode).ToString)
             End If
         Next lNode
-        Return lMyNode
+        Return iOldNode
     End Function
 
     ''' <summary>
